@@ -151,7 +151,7 @@ Public Class CimeraServerService
             mzFileUploadServerHost = New ServiceHost(GetType(FileUploadServer))
 
             'Host for file stream uploads.
-            Dim rzFileUploadServerBaseAddress As New Uri("net.tcp://localhost:" & ConfigurationManager.AppSettings("TCPPort") & "/CimeraServerStream")
+            Dim rzFileUploadServerBaseAddress As New Uri("net.tcp://localhost:" & If(ConfigurationManager.AppSettings("StreamTCPPort"), ConfigurationManager.AppSettings("TCPPort")) & "/CimeraServerStream")
             Dim rzBinding3 As New NetTcpBinding
             If Not zbUseWindowsAuthentication Then rzBinding3.Security.Mode = SecurityMode.None 'This is insecure
             rzBinding3.ReceiveTimeout = TimeSpan.FromMinutes(5) ' 1 minute - default

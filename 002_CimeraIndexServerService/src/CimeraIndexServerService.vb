@@ -101,7 +101,7 @@ Public Class CimeraIndexServerService
 
             'Now host the query server
             mzIndexQueryServerHost = New ServiceModel.ServiceHost(GetType(Server.IndexQueryServer))
-            address = New Uri("net.tcp://localhost:" & System.Configuration.ConfigurationManager.AppSettings.Item("TCPPort") & "/CimeraIndexQueryServer")
+            address = New Uri("net.tcp://localhost:" & If(System.Configuration.ConfigurationManager.AppSettings.Item("QueryTCPPort"), System.Configuration.ConfigurationManager.AppSettings.Item("TCPPort")) & "/CimeraIndexQueryServer")
             binding.ReceiveTimeout = TimeSpan.MaxValue
             binding = New ServiceModel.NetTcpBinding()
             If Not blnUseAuthentication Then

@@ -119,7 +119,7 @@ Public Class CimeraQueryServerService
             mzFileDownloadServerHost = New ServiceHost(GetType(FileDownloadServer))
 
             'Determine Port
-            Dim rzFDNetTcpUri As New Uri("net.tcp://localhost:" & ConfigurationManager.AppSettings("TCPPort") & "/CimeraQueryServerStream")
+            Dim rzFDNetTcpUri As New Uri("net.tcp://localhost:" & If(ConfigurationManager.AppSettings("StreamTCPPort"), ConfigurationManager.AppSettings("TCPPort")) & "/CimeraQueryServerStream")
             Dim rzFDNetTcpBinding As New NetTcpBinding()
             If lzUseWindowsAuthenticationBoolean = False Then rzFDNetTcpBinding.Security.Mode = SecurityMode.None
 
