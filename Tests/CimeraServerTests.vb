@@ -1,5 +1,3 @@
-Imports System.ServiceModel.Description
-
 ''' <summary>
 ''' The Cimera Server service (001): updates and file uploads
 ''' </summary>

@@ -1,7 +1,3 @@
-Imports System.Configuration
-Imports System.Net
-Imports System.Net.Sockets
-
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>

@@ -1,6 +1,3 @@
-Imports System.Net
-Imports System.Net.Sockets
-
 ''' <summary>
 ''' What the three services share: a failing start and their installers
 ''' </summary>

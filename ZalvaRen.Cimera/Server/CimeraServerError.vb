@@ -1,5 +1,3 @@
-Imports ZalvaRen.Cimera.Common
-
 Namespace Server
 
     ''' <summary>

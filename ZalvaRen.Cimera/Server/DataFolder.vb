@@ -1,5 +1,3 @@
-Imports System.Configuration
-
 Namespace Server
 
     ''' <summary>

@@ -1,7 +1,3 @@
-Imports System.Runtime.Serialization
-Imports System.Text.RegularExpressions
-Imports ZalvaRen.Cimera.Common
-
 Namespace Server
 
     ''' <summary>

@@ -1,6 +1,3 @@
-Imports System.Configuration
-Imports System.ServiceModel.Description
-
 Namespace Server
 
     ''' <summary>

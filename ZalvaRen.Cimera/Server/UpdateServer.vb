@@ -1,7 +1,3 @@
-Imports System.Collections.Concurrent
-Imports System.Threading
-Imports ZalvaRen.Cimera.Common
-
 Namespace Server
 
     ''' <summary>
