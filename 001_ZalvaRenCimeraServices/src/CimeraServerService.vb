@@ -84,7 +84,7 @@ Public Class CimeraServerService
 
         Try
 
-            Dim zbUseWindowsAuthentication As Boolean = If(ConfigurationManager.AppSettings("UseWindowsAuthentication"), "").ToUpper = "TRUE"
+            Dim zbUseWindowsAuthentication As Boolean = If(ConfigurationManager.AppSettings("UseWindowsAuthentication"), "").ToUpper <> "FALSE"
 
             'Start the update server:
             mzUpdateServer = New UpdateServer(False, zbUseWindowsAuthentication)

@@ -66,7 +66,7 @@ Public Class CimeraIndexServerService
         Try
 
             Dim blnUseAuthentication As Boolean
-            blnUseAuthentication = (System.Configuration.ConfigurationManager.AppSettings.Item("UseWindowsAuthentication") & "").ToUpper = "TRUE"
+            blnUseAuthentication = (System.Configuration.ConfigurationManager.AppSettings.Item("UseWindowsAuthentication") & "").ToUpper <> "FALSE"
 
             mzIndexingServer = New Server.IndexingServer(blnUseAuthentication)
             Dim rzErr As New ErrorInfo
@@ -102,8 +102,8 @@ Public Class CimeraIndexServerService
             'Now host the query server
             mzIndexQueryServerHost = New ServiceModel.ServiceHost(GetType(Server.IndexQueryServer))
             address = New Uri("net.tcp://localhost:" & If(System.Configuration.ConfigurationManager.AppSettings.Item("QueryTCPPort"), System.Configuration.ConfigurationManager.AppSettings.Item("TCPPort")) & "/CimeraIndexQueryServer")
-            binding.ReceiveTimeout = TimeSpan.MaxValue
             binding = New ServiceModel.NetTcpBinding()
+            binding.ReceiveTimeout = TimeSpan.MaxValue
             If Not blnUseAuthentication Then
                 binding.Security.Mode = ServiceModel.SecurityMode.None
             End If

@@ -63,7 +63,7 @@ Public Class CimeraQueryServerService
 
         Try
             Dim lzUseWindowsAuthentication As String = "" & ConfigurationManager.AppSettings("UseWindowsAuthentication")
-            Dim lzUseWindowsAuthenticationBoolean As Boolean = lzUseWindowsAuthentication.ToUpper = "TRUE"
+            Dim lzUseWindowsAuthenticationBoolean As Boolean = lzUseWindowsAuthentication.ToUpper <> "FALSE"
 
             ' Query Server 
             mzQueryServerHost = New ServiceHost(GetType(QueryServer))
