@@ -99,21 +99,21 @@ Public Class CimeraServerService
             'Create an instance of ServiceHost in which the update server would run.
             mzUpdateServerHost = New ServiceHost(mzUpdateServer)
 
-            Dim rzUdateServerBaseAddress As New Uri("net.tcp://localhost:" & ConfigurationManager.AppSettings("TCPPort") & "/CimeraServer")
-            Dim rzBinding2 As New NetTcpBinding
-            If Not zbUseWindowsAuthentication Then rzBinding2.Security.Mode = SecurityMode.None 'This is insecure
+            Dim rzUpdateServerBaseAddress As New Uri("net.tcp://localhost:" & ConfigurationManager.AppSettings("TCPPort") & "/CimeraServer")
+            Dim rzUpdateServerBinding As New NetTcpBinding
+            If Not zbUseWindowsAuthentication Then rzUpdateServerBinding.Security.Mode = SecurityMode.None 'This is insecure
 
-            rzBinding2.MaxReceivedMessageSize = 2147483647
-            rzBinding2.MaxBufferSize = CInt(rzBinding2.MaxReceivedMessageSize)
-            rzBinding2.MaxBufferPoolSize = CInt(rzBinding2.MaxReceivedMessageSize)
-            rzBinding2.ReaderQuotas.MaxArrayLength = Integer.MaxValue
-            rzBinding2.ReaderQuotas.MaxStringContentLength = Integer.MaxValue
-            rzBinding2.ReaderQuotas.MaxBytesPerRead = Integer.MaxValue
-            rzBinding2.ReaderQuotas.MaxDepth = Integer.MaxValue
+            rzUpdateServerBinding.MaxReceivedMessageSize = 2147483647
+            rzUpdateServerBinding.MaxBufferSize = CInt(rzUpdateServerBinding.MaxReceivedMessageSize)
+            rzUpdateServerBinding.MaxBufferPoolSize = CInt(rzUpdateServerBinding.MaxReceivedMessageSize)
+            rzUpdateServerBinding.ReaderQuotas.MaxArrayLength = Integer.MaxValue
+            rzUpdateServerBinding.ReaderQuotas.MaxStringContentLength = Integer.MaxValue
+            rzUpdateServerBinding.ReaderQuotas.MaxBytesPerRead = Integer.MaxValue
+            rzUpdateServerBinding.ReaderQuotas.MaxDepth = Integer.MaxValue
 
             'Add a service endpoint to the host.
-            Dim rzInterface1 As Type = GetType(IUpdateServer)
-            mzUpdateServerHost.AddServiceEndpoint(rzInterface1, rzBinding2, rzUdateServerBaseAddress)
+            Dim rzUpdateServerInterface As Type = GetType(IUpdateServer)
+            mzUpdateServerHost.AddServiceEndpoint(rzUpdateServerInterface, rzUpdateServerBinding, rzUpdateServerBaseAddress)
             'Create the host on the HTTP port (if it is configured)
             If ConfigurationManager.AppSettings("HTTPPort") <> "" AndAlso ConfigurationManager.AppSettings("HTTPPort").Trim <> "0" Then
                 Dim lzProtocol As String = "http"
@@ -121,27 +121,27 @@ Public Class CimeraServerService
                 If lbUseHttps Then
                     lzProtocol = "https"
                 End If
-                Dim rzUdateServerBaseAddressHTTP As New Uri(lzProtocol & "://localhost:" & ConfigurationManager.AppSettings("HTTPPort") & "/CimeraServer")
-                Dim rzBinding2HTTP As New WebHttpBinding
+                Dim rzUpdateServerBaseAddressHTTP As New Uri(lzProtocol & "://localhost:" & ConfigurationManager.AppSettings("HTTPPort") & "/CimeraServer")
+                Dim rzUpdateServerBindingHTTP As New WebHttpBinding
                 If zbUseWindowsAuthentication Then
                     If lbUseHttps Then
-                        rzBinding2HTTP.Security.Mode = WebHttpSecurityMode.Transport
+                        rzUpdateServerBindingHTTP.Security.Mode = WebHttpSecurityMode.Transport
                     Else
-                        rzBinding2HTTP.Security.Mode = WebHttpSecurityMode.TransportCredentialOnly
+                        rzUpdateServerBindingHTTP.Security.Mode = WebHttpSecurityMode.TransportCredentialOnly
                     End If
-                    rzBinding2HTTP.Security.Transport.ClientCredentialType = HttpClientCredentialType.Ntlm
+                    rzUpdateServerBindingHTTP.Security.Transport.ClientCredentialType = HttpClientCredentialType.Ntlm
                 Else
                     If lbUseHttps Then
-                        rzBinding2HTTP.Security.Mode = WebHttpSecurityMode.Transport
+                        rzUpdateServerBindingHTTP.Security.Mode = WebHttpSecurityMode.Transport
                     Else
-                        rzBinding2HTTP.Security.Mode = WebHttpSecurityMode.None
+                        rzUpdateServerBindingHTTP.Security.Mode = WebHttpSecurityMode.None
                     End If
                 End If
-                Dim rzEndPoint As ServiceEndpoint = mzUpdateServerHost.AddServiceEndpoint(rzInterface1, rzBinding2HTTP, rzUdateServerBaseAddressHTTP)
+                Dim rzEndPoint As ServiceEndpoint = mzUpdateServerHost.AddServiceEndpoint(rzUpdateServerInterface, rzUpdateServerBindingHTTP, rzUpdateServerBaseAddressHTTP)
                 rzEndPoint.Behaviors.Add(New WebHttpBehavior)
             End If
 
-            'Give abolity to throttle:
+            'Give ability to throttle:
             mzUpdateServerHost.Description.Behaviors.Add(ServerThrottling.GetServiceThrottlingBehaviour("CimeraServer"))
 
             'Open host server
@@ -152,17 +152,17 @@ Public Class CimeraServerService
 
             'Host for file stream uploads.
             Dim rzFileUploadServerBaseAddress As New Uri("net.tcp://localhost:" & If(ConfigurationManager.AppSettings("StreamTCPPort"), ConfigurationManager.AppSettings("TCPPort")) & "/CimeraServerStream")
-            Dim rzBinding3 As New NetTcpBinding
-            If Not zbUseWindowsAuthentication Then rzBinding3.Security.Mode = SecurityMode.None 'This is insecure
-            rzBinding3.ReceiveTimeout = TimeSpan.FromMinutes(5) ' 1 minute - default
-            rzBinding3.SendTimeout = TimeSpan.FromMinutes(5) '1 minute - default
-            rzBinding3.TransferMode = TransferMode.StreamedRequest
-            rzBinding3.MaxReceivedMessageSize = 2147483647
+            Dim rzFileUploadServerBinding As New NetTcpBinding
+            If Not zbUseWindowsAuthentication Then rzFileUploadServerBinding.Security.Mode = SecurityMode.None 'This is insecure
+            rzFileUploadServerBinding.ReceiveTimeout = TimeSpan.FromMinutes(5) ' 1 minute - default
+            rzFileUploadServerBinding.SendTimeout = TimeSpan.FromMinutes(5) '1 minute - default
+            rzFileUploadServerBinding.TransferMode = TransferMode.StreamedRequest
+            rzFileUploadServerBinding.MaxReceivedMessageSize = 2147483647
             'Add a service endpoint to the host.
-            Dim rzInterface3 As Type = GetType(IUploadFiles)
-            mzFileUploadServerHost.AddServiceEndpoint(rzInterface3, rzBinding3, rzFileUploadServerBaseAddress)
+            Dim rzFileUploadServerInterface As Type = GetType(IUploadFiles)
+            mzFileUploadServerHost.AddServiceEndpoint(rzFileUploadServerInterface, rzFileUploadServerBinding, rzFileUploadServerBaseAddress)
 
-            'Give abolity to throttle:
+            'Give ability to throttle:
             mzFileUploadServerHost.Description.Behaviors.Add(ServerThrottling.GetServiceThrottlingBehaviour("CimeraServerStream"))
 
             'Open host files server
