@@ -103,9 +103,9 @@ Public Class CimeraServerService
             Dim rzUpdateServerBinding As New NetTcpBinding
             If Not zbUseWindowsAuthentication Then rzUpdateServerBinding.Security.Mode = SecurityMode.None 'This is insecure
 
-            rzUpdateServerBinding.MaxReceivedMessageSize = 2147483647
+            rzUpdateServerBinding.MaxReceivedMessageSize = Integer.MaxValue
             rzUpdateServerBinding.MaxBufferSize = CInt(rzUpdateServerBinding.MaxReceivedMessageSize)
-            rzUpdateServerBinding.MaxBufferPoolSize = CInt(rzUpdateServerBinding.MaxReceivedMessageSize)
+            rzUpdateServerBinding.MaxBufferPoolSize = rzUpdateServerBinding.MaxReceivedMessageSize
             rzUpdateServerBinding.ReaderQuotas.MaxArrayLength = Integer.MaxValue
             rzUpdateServerBinding.ReaderQuotas.MaxStringContentLength = Integer.MaxValue
             rzUpdateServerBinding.ReaderQuotas.MaxBytesPerRead = Integer.MaxValue
@@ -157,7 +157,7 @@ Public Class CimeraServerService
             rzFileUploadServerBinding.ReceiveTimeout = TimeSpan.FromMinutes(5) ' 1 minute - default
             rzFileUploadServerBinding.SendTimeout = TimeSpan.FromMinutes(5) '1 minute - default
             rzFileUploadServerBinding.TransferMode = TransferMode.StreamedRequest
-            rzFileUploadServerBinding.MaxReceivedMessageSize = 2147483647
+            rzFileUploadServerBinding.MaxReceivedMessageSize = Integer.MaxValue
             'Add a service endpoint to the host.
             Dim rzFileUploadServerInterface As Type = GetType(IUploadFiles)
             mzFileUploadServerHost.AddServiceEndpoint(rzFileUploadServerInterface, rzFileUploadServerBinding, rzFileUploadServerBaseAddress)

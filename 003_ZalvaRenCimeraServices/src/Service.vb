@@ -76,9 +76,9 @@ Public Class CimeraQueryServerService
             rzNetTcpBinding.ReceiveTimeout = TimeSpan.MaxValue
 
             'Set these to max size in order for Silverlight to access 
-            rzNetTcpBinding.MaxReceivedMessageSize = 2147483647
+            rzNetTcpBinding.MaxReceivedMessageSize = System.Int32.MaxValue
             rzNetTcpBinding.MaxBufferSize = CInt(rzNetTcpBinding.MaxReceivedMessageSize)
-            rzNetTcpBinding.MaxBufferPoolSize = CInt(rzNetTcpBinding.MaxReceivedMessageSize)
+            rzNetTcpBinding.MaxBufferPoolSize = rzNetTcpBinding.MaxReceivedMessageSize
             rzNetTcpBinding.ReaderQuotas.MaxArrayLength = System.Int32.MaxValue
             rzNetTcpBinding.ReaderQuotas.MaxStringContentLength = System.Int32.MaxValue
             rzNetTcpBinding.ReaderQuotas.MaxBytesPerRead = System.Int32.MaxValue
@@ -127,7 +127,7 @@ Public Class CimeraQueryServerService
             rzFDNetTcpBinding.ReceiveTimeout = TimeSpan.FromMinutes(5)
             rzFDNetTcpBinding.SendTimeout = TimeSpan.FromMinutes(5)
             rzFDNetTcpBinding.TransferMode = TransferMode.StreamedResponse
-            rzFDNetTcpBinding.MaxReceivedMessageSize = 2147483647 '(2GB)
+            rzFDNetTcpBinding.MaxReceivedMessageSize = System.Int32.MaxValue '(2GB)
 
             Dim rzFDContractType = GetType(IDownloadFiles)
             mzFileDownloadServerHost.AddServiceEndpoint(rzFDContractType, rzFDNetTcpBinding, rzFDNetTcpUri)
