@@ -70,11 +70,11 @@ Public Class CimeraIndexServerService
 
             mzIndexingServer = New Server.IndexingServer(blnUseAuthentication)
             Dim rzErr As New ErrorInfo
-            Dim mzrc As Int32 = mzIndexingServer.Start(rzErr)
-            If mzrc > 0 Then
+            Dim lnRC As Int32 = mzIndexingServer.Start(rzErr)
+            If lnRC > 0 Then
                 LogMessages(rzErr)
             End If
-            If mzrc > 4 Then
+            If lnRC > 4 Then
                 System.Diagnostics.Process.GetCurrentProcess.Kill()
             End If
 
@@ -204,17 +204,17 @@ Public Class CimeraIndexServerService
     ''' <param name="rzError"></param>
     ''' <remarks></remarks>
     Private Sub LogMessage(ByRef rzError As CimeraError)
-        Dim mzType As System.Diagnostics.EventLogEntryType
+        Dim rzEventType As System.Diagnostics.EventLogEntryType
         Select Case rzError.RC
 
             Case Is < 4
-                mzType = EventLogEntryType.Information
+                rzEventType = EventLogEntryType.Information
             Case Is >= 8
-                mzType = EventLogEntryType.Error
+                rzEventType = EventLogEntryType.Error
             Case Else
-                mzType = EventLogEntryType.Warning
+                rzEventType = EventLogEntryType.Warning
         End Select
-        EventLog.WriteEntry(rzError.ToString & vbCrLf & rzError.Diagnostics, mzType)
+        EventLog.WriteEntry(rzError.ToString & vbCrLf & rzError.Diagnostics, rzEventType)
     End Sub
 
 End Class

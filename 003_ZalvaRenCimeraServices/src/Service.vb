@@ -98,16 +98,16 @@ Public Class CimeraQueryServerService
 
                 'Determine Port
                 Dim rzHttpUri As New Uri(lzProtocol & "://localhost:" & ConfigurationManager.AppSettings("HTTPPort") & "/CimeraQueryServer")
-                Dim rzHttBinding As New WebHttpBinding()
+                Dim rzHttpBinding As New WebHttpBinding()
 
                 'Are we using windows authentication
                 If lzUseWindowsAuthenticationBoolean = True Then
-                    rzHttBinding.Security.Mode = WebHttpSecurityMode.TransportCredentialOnly
-                    rzHttBinding.Security.Transport.ClientCredentialType = HttpClientCredentialType.Ntlm
+                    rzHttpBinding.Security.Mode = WebHttpSecurityMode.TransportCredentialOnly
+                    rzHttpBinding.Security.Transport.ClientCredentialType = HttpClientCredentialType.Ntlm
                 End If
 
                 'Add Silverlight Client Service
-                Dim rzHTTPEdp As System.ServiceModel.Description.ServiceEndpoint = mzQueryServerHost.AddServiceEndpoint(rzContractType, rzHttBinding, rzHttpUri)
+                Dim rzHTTPEdp As System.ServiceModel.Description.ServiceEndpoint = mzQueryServerHost.AddServiceEndpoint(rzContractType, rzHttpBinding, rzHttpUri)
                 rzHTTPEdp.Behaviors.Add(New System.ServiceModel.Description.WebHttpBehavior)
 
             End If
